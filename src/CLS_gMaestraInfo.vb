@@ -1,0 +1,59 @@
+Namespace Global.GuardataVeltevikCore.EntityObjects
+  Public Class CLS_gMaestraInfo
+    Inherits NASA.CONSOFT.Satelites.Guardata.Core.EntityObjects.CLS_gMaestraInfo
+    Public Property Addenda As Boolean
+    Public Property AgrupacionId As Integer
+    Public Property Año As Integer
+    Public Property Cancelado As Boolean
+    Public Property CanceladoContabilizado As Boolean
+    Public Property ClaveNomina As String
+    Public Property DeduccionImporteSAT As Double
+    Public Property Descuento As Double
+    Public Property EstatusSAT As String
+    Public Property FechaCambioEstatus As Date
+    Public Property FechaCancelacion As Date
+    Public Property FechaFacturacion As Date
+    Public Property FechaGeneracionPoliza As Date
+    Public Property FechaIniSAT As String
+    Public Property FechaPago As Date
+    Public Property FechaTimbrado As Date
+    Public Property FechaUltSAT As String
+    Public Property Folio As String
+    Public Property FormaDePago As String
+    Public Property ID As Integer
+    Public Property IdPDF As Integer
+    Public Property Informacion As String
+    Public Property ISHImporte As Double
+    Public Property ISHPorcentaje As Double
+    Public Property IsValid As Boolean
+    Public Property Iva As Double
+    Public Property LugarExpedicion As String
+    Public Property Mes As String
+    Public Property MetodoDePago As String
+    Public Property Moneda As String
+    Public Property MontoPago As Decimal
+    Public Property numOrden As String
+    Public Property Observaciones1 As String
+    Public Property Observaciones2 As String
+    Public Property Observaciones3 As String
+    Public Property Observaciones4 As String
+    Public Property Observaciones5 As String
+    Public Property Origen As String
+    Public Property PeriodicidadPago As String
+    Public Property PolizaGenerada As Boolean
+    Public Property RazonSocialEmisor As String
+    Public Property RazonSocialReceptor As String
+    Public Property RFCEmisor As String
+    Public Property RFCReceptor As String
+    Public Property Serie As String
+    Public Property Subtotal As Double
+    Public Property TipoComprobante As String
+    Public Property TipoDeCambio As Double
+    Public Property TipoNomina As String
+    Public Property Total As Double
+    Public Property UsoCFDI As String
+    Public Property uuid As String
+    Public Property VersionCFDI As String
+    Public Property XML As String
+  End Class
+End Namespace
