@@ -366,9 +366,8 @@ Public Class CLS_gMaestraDAL
 
   ''' <summary>
   ''' Runs the summarized tax template for an inclusive month range. Only the placeholders are
-  ''' replaced, and table names inside the template are not mapped. It uses the same template as
-  ''' GetFacturasAndImpuestosbyRangeMesAño. It returns Nothing when there are no rows or no header
-  ''' table, never an empty table.
+  ''' replaced, and table names inside the template are not mapped. It returns Nothing when there
+  ''' are no rows or no header table, never an empty table.
   ''' </summary>
   Public Function GetFacturasAndImpuestosbyMesAñoSumByRangeMonths(ByVal MesInicial As Integer, ByVal MesFinal As Integer, ByVal Anio As Integer, Optional ByVal Origen As String = "'Clientes','Proveedores','Recibos de Nómina'") As DataTable
     Try
@@ -435,8 +434,8 @@ Public Class CLS_gMaestraDAL
   End Function
 
   ''' <summary>
-  ''' Runs the same template as GetFacturasAndImpuestosbyMesAñoSumByRangeMonths. It returns
-  ''' Nothing when there are no rows or no header table.
+  ''' Detail tax template over an inclusive month range. It returns Nothing when there are no rows
+  ''' or no header table.
   ''' </summary>
   Public Function GetFacturasAndImpuestosbyRangeMesAño(ByVal MesInicial As Integer, ByVal MesFinal As Integer, ByVal Anio As Integer, Optional ByVal Origen As String = "'Clientes','Proveedores','Recibos de Nómina'") As DataTable
     Try
@@ -445,7 +444,7 @@ Public Class CLS_gMaestraDAL
       Me.HeaderTableName = headerDAL.GetHeaderTableName(Me.BookName)
 
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        Dim Query = My.Resources.aud_query_ValorImpSumarizadoxRangoMes.ToString
+        Dim Query = My.Resources.aud_query_valorimpuestosxRangoMes.ToString
         Query = Query.Replace("MESINICIALPARAM", CStr(MesInicial))
         Query = Query.Replace("MESFINALPARAM", CStr(MesFinal))
         Query = Query.Replace("ANIOPARAM", CStr(Anio))
