@@ -683,7 +683,7 @@ Public Class CLS_gMaestraDAL
   ''' </summary>
   Public Overridable Function CancelOnSatellite(ByVal MaestraInfo As EntityObjects.CLS_gMaestraInfo,
                                ByVal FieldName As CLS_gMaestraInfo.FieldNames) As Boolean
-    Dim myDAL As New NASA.CONSOFT.CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA
+    Dim myDAL As New NASA.CONSOFT.CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA With {.ConnectionString = Me.m_ConnectionString}
     Dim HeaderTableName As String = myDAL.GetHeaderTableName(BookName)
     If String.IsNullOrEmpty(HeaderTableName) = False Then
       Dim sqlstr As String = String.Empty

@@ -1,5 +1,6 @@
 Imports GuardataVeltevikCore.EntityObjects
 Imports NASA.PROCNASA.DataAccess
+Imports NASA.PROCNASA.GLOBAL
 Imports Xunit
 
 Public Class CLS_gMaestraDALTests
@@ -88,6 +89,12 @@ Public Class CLS_gMaestraDALTests
     filas = SqlHelper.ExecuteDatatable(sql, Conexion).Rows
     Assert.False(CBool(filas(0)("Cancelado")))
     Assert.Equal(#1/1/2020#, CDate(filas(0)("FechaCambioEstatus")))
+
+    CONFIG.SystemConnectionString = Nothing
+    Dim propio As New CLS_gMaestraDAL With {.ConnectionString = Conexion}
+    info.Cancelado = True
+    Assert.True(propio.CancelOnSatellite(info, propio.FieldName))
+    Assert.True(CBool(SqlHelper.ExecuteScalar("select Cancelado from gMaestra where NUM_DOC = 1", Conexion)))
   End Sub
 
   <Fact>
