@@ -24,7 +24,7 @@ Public Class CLS_gMaestraDAL
   Inherits NASA.CONSOFT.Satelites.Guardata.Core.DataLayer.CLS_gMaestraDAL
   Public Const m_BookName As String = "gMaestra"
   Private HeaderTableName As String = String.Empty
-  Private m_fieldName = New NASA.CONSOFT.Satelites.Guardata.Core.EntityObjects.CLS_gMaestraInfo.FieldNames
+  Private m_fieldName As New NASA.CONSOFT.Satelites.Guardata.Core.EntityObjects.CLS_gMaestraInfo.FieldNames
 
   ''' <summary>
   ''' The connection string stays Nothing when the system connection string is blank, and callers
