@@ -69,7 +69,7 @@ Public Class CLS_gMaestraDAL
       Origen = QuoteOrigenList(Origen)
       Dim headerDAL = New NASA.CONSOFT.CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA() With {.ConnectionString = Me.m_ConnectionString}
       Me.HeaderTableName = headerDAL.GetHeaderTableName(Me.BookName)
-      Dim gSATHeaderTableName As String = CStr(IIf(CurrentSatellite = 1, "gComprobanteSATENC", "gComprobanteENC"))
+      Dim gSATHeaderTableName As String = If(CurrentSatellite = 1, "gComprobanteSATENC", "gComprobanteENC")
       Dim ComprobanteHeaderTableName = headerDAL.GetHeaderTableName(gSATHeaderTableName)
       Dim gRecibosSATHeaderTableName = headerDAL.GetHeaderTableName("gRecibosSAT")
       Dim sqlStr As New StringBuilder
@@ -78,7 +78,7 @@ Public Class CLS_gMaestraDAL
       Dim filterSerie As String
 
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        filterOrigenClientes = String.Format("Maestra.{0} IN (" + "'Clientes','Recibos de Nómina'" + ")", FieldName.Origen)
+        filterOrigenClientes = String.Format("Maestra.{0} IN ('Clientes','Recibos de Nómina')", FieldName.Origen)
         filterOrigenProveedores = String.Format("Maestra.{0} = 'Proveedores'", FieldName.Origen)
 
         ' The series filter is added only when the 'aud_userserie' block is active (Estatus 'A')
@@ -133,8 +133,8 @@ Public Class CLS_gMaestraDAL
           End If
           ' CurrentSatellite = 1 selects the SAT voucher table and columns; any other value
           ' selects the non-SAT ones.
-          Dim gComprabanteUsoCFDI As String = CStr(IIf(CurrentSatellite = 1, "ReceptorUsoCFDISAT", "ReceptorUsoCFDI"))
-          Dim gComprabanteKeyGMaestra As String = CStr(IIf(CurrentSatellite = 1, "IdgMaestraSAT", "IdgMaestra"))
+          Dim gComprabanteUsoCFDI As String = If(CurrentSatellite = 1, "ReceptorUsoCFDISAT", "ReceptorUsoCFDI")
+          Dim gComprabanteKeyGMaestra As String = If(CurrentSatellite = 1, "IdgMaestraSAT", "IdgMaestra")
           .AppendLine(String.Format("C.{0} AS UsoCFDI ", gComprabanteUsoCFDI))
           .AppendLine(String.Format(" FROM {0} Maestra ", Me.HeaderTableName))
           ' The left join keeps invoices that have no voucher row, and UsoCFDI is then NULL. If
@@ -179,7 +179,7 @@ Public Class CLS_gMaestraDAL
       Origen = QuoteOrigenList(Origen)
       Dim headerDAL = New NASA.CONSOFT.CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA() With {.ConnectionString = Me.m_ConnectionString}
       Me.HeaderTableName = headerDAL.GetHeaderTableName(Me.BookName)
-      Dim gSATHeaderTableName As String = CStr(IIf(CurrentSatellite = 1, "gComprobanteSATENC", "gComprobanteENC"))
+      Dim gSATHeaderTableName As String = If(CurrentSatellite = 1, "gComprobanteSATENC", "gComprobanteENC")
       Dim ComprobanteHeaderTableName = headerDAL.GetHeaderTableName(gSATHeaderTableName)
       Dim gRecibosSATHeaderTableName = headerDAL.GetHeaderTableName("gRecibosSAT")
 
@@ -190,7 +190,7 @@ Public Class CLS_gMaestraDAL
       Dim filterSerie As String
 
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        filterOrigenClientes = String.Format("Maestra.{0} IN (" + "'Clientes','Recibos de Nómina'" + ")", FieldName.Origen)
+        filterOrigenClientes = String.Format("Maestra.{0} IN ('Clientes','Recibos de Nómina')", FieldName.Origen)
         filterOrigenProveedores = String.Format("Maestra.{0} = 'Proveedores'", FieldName.Origen)
 
         Dim strsql As String = String.Format("if exists(select cve_bloq from dbconf_bloq where des_bloq = 'aud_userserie' and Estatus = 'A') and exists(select num_doc from Aud_UserSerie where AsignadoAUsuario = '{0}' and num_doc > 0) select 1; else select 0;", EscapeSql(gUsuario.Iniciales))
@@ -227,8 +227,8 @@ Public Class CLS_gMaestraDAL
           If IncludeXML = True Then
             .AppendLine(String.Format("{0}, ", FieldName.XML))
           End If
-          Dim gComprabanteUsoCFDI As String = CStr(IIf(CurrentSatellite = 1, "ReceptorUsoCFDISAT", "ReceptorUsoCFDI"))
-          Dim gComprabanteKeyGMaestra As String = CStr(IIf(CurrentSatellite = 1, "IdgMaestraSAT", "IdgMaestra"))
+          Dim gComprabanteUsoCFDI As String = If(CurrentSatellite = 1, "ReceptorUsoCFDISAT", "ReceptorUsoCFDI")
+          Dim gComprabanteKeyGMaestra As String = If(CurrentSatellite = 1, "IdgMaestraSAT", "IdgMaestra")
           .AppendLine(String.Format("C.{0} AS UsoCFDI ", gComprabanteUsoCFDI))
           .AppendLine(String.Format(" FROM {0} Maestra ", Me.HeaderTableName))
           .AppendLine(String.Format(" LEFT OUTER JOIN {0} C ON C.{1} = Maestra.NUM_DOC ", ComprobanteHeaderTableName, gComprabanteKeyGMaestra))
@@ -376,14 +376,14 @@ Public Class CLS_gMaestraDAL
       Me.HeaderTableName = headerDAL.GetHeaderTableName(Me.BookName)
 
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        Dim Query = My.Resources.aud_query_ValorImpSumarizadoxRangoMes.ToString
+        Dim Query = My.Resources.aud_query_ValorImpSumarizadoxRangoMes
         ' Placeholders are filled by plain, case-sensitive text substitution. Month and year are
         ' integers here, and Origen has already passed through QuoteOrigenList.
         Query = Query.Replace("MESINICIALPARAM", CStr(MesInicial))
         Query = Query.Replace("MESFINALPARAM", CStr(MesFinal))
         Query = Query.Replace("ANIOPARAM", CStr(Anio))
         Query = Query.Replace("ORIGENPARAM", Origen)
-        Dim dtResult = SqlHelper.ExecuteDatatable(Query.ToString, Me.ConnectionString, 900)
+        Dim dtResult = SqlHelper.ExecuteDatatable(Query, Me.ConnectionString, 900)
         If dtResult IsNot Nothing Then
           If dtResult.Rows.Count > 0 Then
             Return dtResult
@@ -409,7 +409,7 @@ Public Class CLS_gMaestraDAL
       Dim gRetencionesHeaderTableName = headerDAL.GetHeaderTableName("gRetenciones")
       Dim gTrasladosHeaderTableName = headerDAL.GetHeaderTableName("gTraslados")
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        Dim Query = My.Resources.g_query_ValorImpSumarizadoxRangoMes.ToString
+        Dim Query = My.Resources.g_query_ValorImpSumarizadoxRangoMes
         Query = Query.Replace("MESINICIALPARAM", CStr(MesInicial))
         Query = Query.Replace("MESFINALPARAM", CStr(MesFinal))
         Query = Query.Replace("ANIOPARAM", CStr(Anio))
@@ -419,7 +419,7 @@ Public Class CLS_gMaestraDAL
         Query = Query.Replace(m_BookName, HeaderTableName)
         Query = Query.Replace("gRetenciones", gRetencionesHeaderTableName)
         Query = Query.Replace("gTraslados", gTrasladosHeaderTableName)
-        Dim dtResult = SqlHelper.ExecuteDatatable(Query.ToString, Me.ConnectionString)
+        Dim dtResult = SqlHelper.ExecuteDatatable(Query, Me.ConnectionString)
 
         If dtResult IsNot Nothing Then
           If dtResult.Rows.Count > 0 Then
@@ -444,12 +444,12 @@ Public Class CLS_gMaestraDAL
       Me.HeaderTableName = headerDAL.GetHeaderTableName(Me.BookName)
 
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        Dim Query = My.Resources.aud_query_valorimpuestosxRangoMes.ToString
+        Dim Query = My.Resources.aud_query_valorimpuestosxRangoMes
         Query = Query.Replace("MESINICIALPARAM", CStr(MesInicial))
         Query = Query.Replace("MESFINALPARAM", CStr(MesFinal))
         Query = Query.Replace("ANIOPARAM", CStr(Anio))
         Query = Query.Replace("ORIGENPARAM", Origen)
-        Dim dtResult = SqlHelper.ExecuteDatatable(Query.ToString, Me.ConnectionString, 900)
+        Dim dtResult = SqlHelper.ExecuteDatatable(Query, Me.ConnectionString, 900)
         If dtResult IsNot Nothing Then
           If dtResult.Rows.Count > 0 Then
             Return dtResult
@@ -474,7 +474,7 @@ Public Class CLS_gMaestraDAL
       Dim gRetencionesHeaderTableName = headerDAL.GetHeaderTableName("gRetenciones")
       Dim gTrasladosHeaderTableName = headerDAL.GetHeaderTableName("gTraslados")
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        Dim Query = My.Resources.g_query_valorimpuestosxRangoMes.ToString
+        Dim Query = My.Resources.g_query_valorimpuestosxRangoMes
         Query = Query.Replace("MESINICIALPARAM", CStr(MesInicial))
         Query = Query.Replace("MESFINALPARAM", CStr(MesFinal))
         Query = Query.Replace("ANIOPARAM", CStr(Anio))
@@ -482,7 +482,7 @@ Public Class CLS_gMaestraDAL
         Query = Query.Replace(m_BookName, HeaderTableName)
         Query = Query.Replace("gRetenciones", gRetencionesHeaderTableName)
         Query = Query.Replace("gTraslados", gTrasladosHeaderTableName)
-        Dim dtResult = SqlHelper.ExecuteDatatable(Query.ToString, Me.ConnectionString)
+        Dim dtResult = SqlHelper.ExecuteDatatable(Query, Me.ConnectionString)
         If dtResult IsNot Nothing Then
           If dtResult.Rows.Count > 0 Then
             Return dtResult
@@ -506,11 +506,11 @@ Public Class CLS_gMaestraDAL
       Me.HeaderTableName = headerDAL.GetHeaderTableName(Me.BookName)
 
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        Dim Query = My.Resources.aud_query_ValorImpSumarizado.ToString
+        Dim Query = My.Resources.aud_query_ValorImpSumarizado
         Query = Query.Replace("MESPARAM", CStr(Mes))
         Query = Query.Replace("ANIOPARAM", CStr(Anio))
         Query = Query.Replace("ORIGENPARAM", Origen)
-        Dim dtResult = SqlHelper.ExecuteDatatable(Query.ToString, Me.ConnectionString, 900)
+        Dim dtResult = SqlHelper.ExecuteDatatable(Query, Me.ConnectionString, 900)
         If dtResult IsNot Nothing Then
           If dtResult.Rows.Count > 0 Then
             Return dtResult
@@ -535,14 +535,14 @@ Public Class CLS_gMaestraDAL
       Dim gRetencionesHeaderTableName = headerDAL.GetHeaderTableName("gRetenciones")
       Dim gTrasladosHeaderTableName = headerDAL.GetHeaderTableName("gTraslados")
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        Dim Query = My.Resources.g_query_ValorImpSumarizado.ToString
+        Dim Query = My.Resources.g_query_ValorImpSumarizado
         Query = Query.Replace("MESPARAM", CStr(Mes))
         Query = Query.Replace("ANIOPARAM", CStr(Anio))
         Query = Query.Replace("ORIGENPARAM", Origen)
         Query = Query.Replace(m_BookName, HeaderTableName)
         Query = Query.Replace("gRetenciones", gRetencionesHeaderTableName)
         Query = Query.Replace("gTraslados", gTrasladosHeaderTableName)
-        Dim dtResult = SqlHelper.ExecuteDatatable(Query.ToString, Me.ConnectionString)
+        Dim dtResult = SqlHelper.ExecuteDatatable(Query, Me.ConnectionString)
         If dtResult IsNot Nothing Then
           If dtResult.Rows.Count > 0 Then
             Return dtResult
@@ -566,11 +566,11 @@ Public Class CLS_gMaestraDAL
       Me.HeaderTableName = headerDAL.GetHeaderTableName(Me.BookName)
 
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        Dim Query = My.Resources.aud_query_valorimpuestos.ToString
+        Dim Query = My.Resources.aud_query_valorimpuestos
         Query = Query.Replace("MESPARAM", CStr(Mes))
         Query = Query.Replace("ANIOPARAM", CStr(Anio))
         Query = Query.Replace("ORIGENPARAM", Origen)
-        Dim dtResult = SqlHelper.ExecuteDatatable(Query.ToString, Me.ConnectionString, 900)
+        Dim dtResult = SqlHelper.ExecuteDatatable(Query, Me.ConnectionString, 900)
         If dtResult IsNot Nothing Then
           If dtResult.Rows.Count > 0 Then
             Return dtResult
@@ -595,14 +595,14 @@ Public Class CLS_gMaestraDAL
       Dim gRetencionesHeaderTableName = headerDAL.GetHeaderTableName("gRetenciones")
       Dim gTrasladosHeaderTableName = headerDAL.GetHeaderTableName("gTraslados")
       If String.IsNullOrEmpty(HeaderTableName) = False Then
-        Dim Query = My.Resources.g_query_valorimpuestos.ToString
+        Dim Query = My.Resources.g_query_valorimpuestos
         Query = Query.Replace("MESPARAM", CStr(Mes))
         Query = Query.Replace("ANIOPARAM", CStr(Anio))
         Query = Query.Replace("ORIGENPARAM", Origen)
         Query = Query.Replace(m_BookName, HeaderTableName)
         Query = Query.Replace("gRetenciones", gRetencionesHeaderTableName)
         Query = Query.Replace("gTraslados", gTrasladosHeaderTableName)
-        Dim dtResult = SqlHelper.ExecuteDatatable(Query.ToString, Me.ConnectionString)
+        Dim dtResult = SqlHelper.ExecuteDatatable(Query, Me.ConnectionString)
         If dtResult IsNot Nothing Then
           If dtResult.Rows.Count > 0 Then
             Return dtResult
