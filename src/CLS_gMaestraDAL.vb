@@ -69,8 +69,8 @@ Public Class CLS_gMaestraDAL
       Origen = QuoteOrigenList(Origen)
       Dim headerDAL = New NASA.CONSOFT.CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA() With {.ConnectionString = Me.m_ConnectionString}
       Me.HeaderTableName = headerDAL.GetHeaderTableName(Me.BookName)
-      Dim gSATHeaderTableName As String = If(CurrentSatellite = 1, "gComprobanteSATENC", "gComprobanteENC")
-      Dim ComprobanteHeaderTableName = headerDAL.GetHeaderTableName(gSATHeaderTableName)
+      Dim ComprobanteBookName As String = If(CurrentSatellite = 1, "gComprobanteSATENC", "gComprobanteENC")
+      Dim ComprobanteHeaderTableName = headerDAL.GetHeaderTableName(ComprobanteBookName)
       Dim gRecibosSATHeaderTableName = headerDAL.GetHeaderTableName("gRecibosSAT")
       Dim sqlStr As New StringBuilder
       Dim filterOrigenClientes As String
@@ -133,14 +133,14 @@ Public Class CLS_gMaestraDAL
           End If
           ' CurrentSatellite = 1 selects the SAT voucher table and columns; any other value
           ' selects the non-SAT ones.
-          Dim gComprabanteUsoCFDI As String = If(CurrentSatellite = 1, "ReceptorUsoCFDISAT", "ReceptorUsoCFDI")
-          Dim gComprabanteKeyGMaestra As String = If(CurrentSatellite = 1, "IdgMaestraSAT", "IdgMaestra")
-          .AppendLine(String.Format("C.{0} AS UsoCFDI ", gComprabanteUsoCFDI))
+          Dim gComprobanteUsoCFDI As String = If(CurrentSatellite = 1, "ReceptorUsoCFDISAT", "ReceptorUsoCFDI")
+          Dim gComprobanteKeyGMaestra As String = If(CurrentSatellite = 1, "IdgMaestraSAT", "IdgMaestra")
+          .AppendLine(String.Format("C.{0} AS UsoCFDI ", gComprobanteUsoCFDI))
           .AppendLine(String.Format(" FROM {0} Maestra ", Me.HeaderTableName))
           ' The left join keeps invoices that have no voucher row, and UsoCFDI is then NULL. If
           ' the voucher table holds several rows for one NUM_DOC, the invoice appears once per
           ' matching row.
-          .AppendLine(String.Format(" LEFT OUTER JOIN {0} C ON C.{1} = Maestra.NUM_DOC ", ComprobanteHeaderTableName, gComprabanteKeyGMaestra))
+          .AppendLine(String.Format(" LEFT OUTER JOIN {0} C ON C.{1} = Maestra.NUM_DOC ", ComprobanteHeaderTableName, gComprobanteKeyGMaestra))
           ' The year is matched on the stored year column and the month on the billing date.
           ' Both numbers are written as quoted literals and converted by SQL Server. Rows with
           ' an ID of 0 or less are excluded. There is no ORDER BY, so row order is not fixed.
@@ -179,8 +179,8 @@ Public Class CLS_gMaestraDAL
       Origen = QuoteOrigenList(Origen)
       Dim headerDAL = New NASA.CONSOFT.CoreFoundation.eBOOK.DataLayer.CLS_MAESTRA() With {.ConnectionString = Me.m_ConnectionString}
       Me.HeaderTableName = headerDAL.GetHeaderTableName(Me.BookName)
-      Dim gSATHeaderTableName As String = If(CurrentSatellite = 1, "gComprobanteSATENC", "gComprobanteENC")
-      Dim ComprobanteHeaderTableName = headerDAL.GetHeaderTableName(gSATHeaderTableName)
+      Dim ComprobanteBookName As String = If(CurrentSatellite = 1, "gComprobanteSATENC", "gComprobanteENC")
+      Dim ComprobanteHeaderTableName = headerDAL.GetHeaderTableName(ComprobanteBookName)
       Dim gRecibosSATHeaderTableName = headerDAL.GetHeaderTableName("gRecibosSAT")
 
       Dim sqlStr As New StringBuilder
@@ -227,11 +227,11 @@ Public Class CLS_gMaestraDAL
           If IncludeXML = True Then
             .AppendLine(String.Format("{0}, ", FieldName.XML))
           End If
-          Dim gComprabanteUsoCFDI As String = If(CurrentSatellite = 1, "ReceptorUsoCFDISAT", "ReceptorUsoCFDI")
-          Dim gComprabanteKeyGMaestra As String = If(CurrentSatellite = 1, "IdgMaestraSAT", "IdgMaestra")
-          .AppendLine(String.Format("C.{0} AS UsoCFDI ", gComprabanteUsoCFDI))
+          Dim gComprobanteUsoCFDI As String = If(CurrentSatellite = 1, "ReceptorUsoCFDISAT", "ReceptorUsoCFDI")
+          Dim gComprobanteKeyGMaestra As String = If(CurrentSatellite = 1, "IdgMaestraSAT", "IdgMaestra")
+          .AppendLine(String.Format("C.{0} AS UsoCFDI ", gComprobanteUsoCFDI))
           .AppendLine(String.Format(" FROM {0} Maestra ", Me.HeaderTableName))
-          .AppendLine(String.Format(" LEFT OUTER JOIN {0} C ON C.{1} = Maestra.NUM_DOC ", ComprobanteHeaderTableName, gComprabanteKeyGMaestra))
+          .AppendLine(String.Format(" LEFT OUTER JOIN {0} C ON C.{1} = Maestra.NUM_DOC ", ComprobanteHeaderTableName, gComprobanteKeyGMaestra))
           ' Both ends of the month range are inclusive, so 3 to 5 returns March, April and May.
           ' A start month greater than the end month returns no rows.
           .AppendLine(String.Format(" WHERE (Maestra.{0} > 0) AND ({5} = '{3}') AND (MONTH(Maestra.{4}) >= '{1}') AND (MONTH(Maestra.{4}) <= '{2}') ", FieldName.ID, MesInicial, MesFinal, Anio, FieldName.FechaFacturacion, FieldName.Año))
